@@ -1,0 +1,9 @@
+Public Interface ILanguageSupportable
+
+#Region "Public Methods & Functions"
+
+  Sub ApplyLanguage()
+
+#End Region
+
+End Interface
