@@ -191,7 +191,7 @@ Public Class CsvAdapter
         ' The maximum counts every line, including types and header lines, so Value reaches it
         ' after the last data line.
         ProgressMaximum = eaProgressChanged.Maximum
-        RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("Start decode", MessageTypes.Information))
+        RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("Start decode", MessageTypes.Beginn))
         RaiseEvent ProgressChanged(Me, eaProgressChanged)
         Try
             Dim NextLine As String = Str.ReadLine
@@ -342,11 +342,11 @@ Public Class CsvAdapter
             End If
 
             Str.Close()
-            RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("End decode", MessageTypes.ProgressFinished))
+            RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("End decode", MessageTypes.Complete))
         Catch ex As Exception
             If Str IsNot Nothing Then Str.Close()
             ' Listeners get the error message before the exception reaches the caller.
-            RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("Decode error", MessageTypes.ErrorOccured))
+            RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("Decode error", MessageTypes.Err))
             Throw ex
         End Try
     End Sub
@@ -437,7 +437,7 @@ Public Class CsvAdapter
         eaProgressChanged.Minimum = 0
         eaProgressChanged.Maximum = TotalLine
         eaProgressChanged.Value = CurrLine
-        RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("Start encode", MessageTypes.Information))
+        RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("Start encode", MessageTypes.Beginn))
         RaiseEvent ProgressChanged(Me, eaProgressChanged)
 
         Dim sbText As New StringBuilder
@@ -530,7 +530,7 @@ Public Class CsvAdapter
         ' Removes the final line ending so the output has no trailing line break. Output exactly
         ' one line ending long keeps it.
         If sbText.Length > EndOfLine.Length Then sbText.Remove(sbText.Length - EndOfLine.Length, EndOfLine.Length)
-        RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("End encode", MessageTypes.ProgressFinished))
+        RaiseEvent MessageInvoked(Me, New MessageInvokedEventArgs("End encode", MessageTypes.Complete))
         Return sbText.ToString
     End Function
 
