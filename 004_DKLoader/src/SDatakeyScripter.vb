@@ -70,7 +70,7 @@ Friend Class SDatakeyScripter
             If Not MAIN.ServerWatcher.ServerConnected Then
                 If ErrorSensitive Then
                     Windows.Forms.Cursor.Current = Cursors.Default
-                    If DialogBox.Show(ML.GetTxt("Scripter", "ConSerErr", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Retry Then
+                    If DialogBox.Show(ML.GetTxt("Scripter", "ConSerErr", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Yes Then
                         Windows.Forms.Cursor.Current = Cursors.WaitCursor
                         bContinue = False
                     Else
@@ -105,7 +105,7 @@ Friend Class SDatakeyScripter
                 bRebuild = True 'Nächste Anforderung ist neu mit Re-Creating des WebService-Verbindungsgegenstands zu beginnen.
                 If ErrorSensitive Then
                     Windows.Forms.Cursor.Current = Cursors.Default
-                    If DialogBox.Show(ML.GetTxt("Scripter", "KomErr", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Retry Then
+                    If DialogBox.Show(ML.GetTxt("Scripter", "KomErr", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Yes Then
                         Windows.Forms.Cursor.Current = Cursors.WaitCursor
                         bContinue = False
                     Else
@@ -127,7 +127,7 @@ Friend Class SDatakeyScripter
 
                 If ErrorSensitive Then
                     Windows.Forms.Cursor.Current = Cursors.Default
-                    If DialogBox.Show(ML.GetTxt("Scripter", "Err", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Retry Then
+                    If DialogBox.Show(ML.GetTxt("Scripter", "Err", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Yes Then
                         Windows.Forms.Cursor.Current = Cursors.WaitCursor
                         bContinue = False
                     Else
@@ -151,7 +151,7 @@ Friend Class SDatakeyScripter
 
                     If ErrorSensitive Then
                         Windows.Forms.Cursor.Current = Cursors.Default
-                        If DialogBox.Show(ML.GetTxt("Scripter", "Err", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Retry Then
+                        If DialogBox.Show(ML.GetTxt("Scripter", "Err", ""), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, ML.GetTxt("Errors", "Caption", ""), 0, Nothing) = Windows.Forms.DialogResult.Yes Then
                             Windows.Forms.Cursor.Current = Cursors.WaitCursor
                             bContinue = False
                         Else
@@ -206,7 +206,7 @@ Friend Class SDatakeyScripter
                                 exObj = exResultDataRaw(1).Split("^")
                                 If exObj.Length = 3 Then
                                     'Fehler kann gefixt werden
-                                    If DialogBox.Show(ML.GetTxt(exObj(0), exObj(1), exObj(2)), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, exResultDataRaw(0), fHELPFRIENDLY, Nothing) = Windows.Forms.DialogResult.Retry Then
+                                    If DialogBox.Show(ML.GetTxt(exObj(0), exObj(1), exObj(2)), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, exResultDataRaw(0), fHELPFRIENDLY, Nothing) = Windows.Forms.DialogResult.Yes Then
                                         Windows.Forms.Cursor.Current = Cursors.WaitCursor
                                         bContinue = False
                                     Else
@@ -215,7 +215,7 @@ Friend Class SDatakeyScripter
                                     End If
                                 Else
                                     'Fehler kann nicht gefixt werden
-                                    If DialogBox.Show(exResultDataRaw(1), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, exResultDataRaw(0), fHELPFRIENDLY, Nothing) = Windows.Forms.DialogResult.Retry Then
+                                    If DialogBox.Show(exResultDataRaw(1), DialogBox.BtnCombination.YesNo Or DialogBox.BtnCombination.Help, Icons.KomError, Sounds.Question, exResultDataRaw(0), fHELPFRIENDLY, Nothing) = Windows.Forms.DialogResult.Yes Then
                                         Windows.Forms.Cursor.Current = Cursors.WaitCursor
                                         bContinue = False
                                     Else
