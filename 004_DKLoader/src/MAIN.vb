@@ -20,7 +20,7 @@ Friend Class MAIN
     ''' Always ends with a backslash, because every file path in this class is built by plain
     ''' concatenation onto it.
     ''' </summary>
-    Private Shared sAppPath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase) & "\"
+    Private Shared sAppPath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) & "\"
     Private Shared sLoginPass As String = ""
 
     Private Shared frmActiveWindow As Form
