@@ -7,10 +7,13 @@ Imports System.Threading
 ''' </summary>
 Friend Module Dialogs
     Private ReadOnly Work As New BlockingCollection(Of Action)
-    Private ReadOnly UiThread As Thread = StartUiThread()
+
+    Sub New()
+        StartUiThread()
+    End Sub
 
     ''' <summary>Starts a UI thread; one left behind in a message loop never takes work again.</summary>
-    Friend Function StartUiThread() As Thread
+    Friend Sub StartUiThread()
         Dim t As New Thread(Sub()
                                 For Each Action As Action In Work.GetConsumingEnumerable()
                                     Action()
@@ -19,8 +22,7 @@ Friend Module Dialogs
         t.IsBackground = True
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
-        Return t
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Starts the action on the UI thread. All windows live on that one thread: Mono's Windows

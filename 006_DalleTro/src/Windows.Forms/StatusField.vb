@@ -94,7 +94,6 @@ Namespace Windows.Forms
     ''' <summary>One panel of a <see cref="StatusField"/>: an icon, and a text for the type Normal.</summary>
     Public Class StatusPanel
         Private eType As StatusPanelType
-        Private sName As String
         Private iWidth As Integer = 20
         Private bAlligning As Boolean = False
         Private sText As String = ""
@@ -103,18 +102,11 @@ Namespace Windows.Forms
 
         Public Sub New(ByVal Type As StatusPanelType, ByVal Name As String)
             Me.eType = Type
-            Me.sName = Name
         End Sub
 
         Public ReadOnly Property PanelType() As StatusPanelType
             Get
                 Return Me.eType
-            End Get
-        End Property
-
-        Public ReadOnly Property Name() As String
-            Get
-                Return Me.sName
             End Get
         End Property
 
