@@ -32,6 +32,11 @@ Public Class GraphicsCalculatorTests
         Dim sLong As String = GraphicsCalculator.GetTextToLength("Donaudampfschifffahrtsgesellschaft", CInt(Width("Donau")), g, fnt, False, False)
         Assert.True(sLong.Split(New String() {vbCrLf}, StringSplitOptions.None).Length > 3)
         Assert.Equal("Donaudampfschifffahrtsgesellschaft", sLong.Replace(vbCrLf, ""))
+
+        ' Narrower than a single character: each character still takes a line of its own.
+        Dim Narrow As Task(Of String) = Task.Run(Function() GraphicsCalculator.GetTextToLength("ab cd", 1, g, fnt, True, False, "."))
+        Assert.True(Narrow.Wait(10000), "GetTextToLength did not end")
+        Assert.Equal("a." & vbCrLf & "b." & vbCrLf & "c." & vbCrLf & "d", Narrow.Result)
     End Sub
 
     <Fact>

@@ -16,7 +16,7 @@ Public Class GraphicsCalculator
     ''' </summary>
     Public Shared Function GetTextToLength(ByVal Text As String, ByVal MaxWidth As Integer, ByRef Graphics As Graphics, ByRef Font As Font, ByVal KeepWholeWords As Boolean, ByVal Cut As Boolean, ByVal Appendix As String) As String
         If MaxWidth <= 0 Then
-            Throw New ArgumentOutOfRangeException("MaxWidth must be a positive numebr", "MaxWidth")
+            Throw New ArgumentOutOfRangeException("MaxWidth", "MaxWidth must be a positive numebr")
         End If
         If Text Is Nothing OrElse Text.Length = 0 Then
             Return ""
@@ -41,7 +41,7 @@ Public Class GraphicsCalculator
             ' Splitting on Lf and then dropping Cr handles both CrLf and Lf line endings.
             ParagraphText = ParagraphText.Replace(ControlChars.Cr, "")
             If KeepWholeWords Then ParagraphText = ParagraphText.Trim
-            If Graphics.MeasureString(Text, Font).Width <= MaxWidth Then
+            If Graphics.MeasureString(ParagraphText, Font).Width <= MaxWidth Then
                 ' A line break is added only before the second and later lines, so the result
                 ' never starts with one.
                 If Not LastLineVoid Then ResultText &= ControlChars.CrLf
@@ -75,6 +75,11 @@ Public Class GraphicsCalculator
                         NewStringNeeded = False
                     ElseIf KeepWholeWords AndAlso NewStringNeeded Then
                         SB.Append(GetTextToLength(FoundWordColl(CurrWordCounter).Value, MaxWidth, Graphics, Font, False, Cut, Appendix))
+                        CurrWordCounter += 1
+                        NewStringNeeded = False
+                    ElseIf NewStringNeeded AndAlso Not Cut Then
+                        ' A character wider than the whole line still takes a line of its own.
+                        SB.Append(FoundWordColl(CurrWordCounter).Value)
                         CurrWordCounter += 1
                         NewStringNeeded = False
                     Else
