@@ -42,17 +42,22 @@ Public Class CsvAdapterTests
         Table.Columns.Add("Name", GetType(String))
         Table.Rows.Add(2, "b")
         Table.Rows.Add(1, "a;x")
+        Table.Rows.Add(DBNull.Value, "say ""hi"";" & vbLf & "bye")
         Adapter.DataMode = CsvDataModes.TypesAndHeaderAndData
         Adapter.Delimiter = ";"c
         Adapter.WindowsEndOfLine = False
         Dim sCsv As String = Adapter.TableToCSV(Table, "", "Id")
-        Assert.Equal("System.Int32;System.String" & vbLf & "Id;Name" & vbLf & "1;""a;x""" & vbLf & "2;b", sCsv)
-        Assert.Equal(4.0, LastProgress.Maximum)
+        Assert.Equal("System.Int32;System.String" & vbLf & "Id;Name" & vbLf & ";""say """"hi"""";" & vbLf & "bye""" & vbLf & "1;""a;x""" & vbLf & "2;b", sCsv)
+        Assert.Equal(5.0, LastProgress.Maximum)
 
         Dim Decoded As DataTable = Adapter.CsvToTable(sCsv)
         Assert.Equal(GetType(Integer), Decoded.Columns("Id").DataType)
-        Assert.Equal(1, Decoded.Rows(0)("Id"))
-        Assert.Equal("a;x", Decoded.Rows(0)("Name"))
+        Assert.Equal(3, Decoded.Rows.Count)
+        Assert.Equal(DBNull.Value, Decoded.Rows(0)("Id"))
+        Assert.Equal("say ""hi"";" & vbLf & "bye", Decoded.Rows(0)("Name"))
+        Assert.Equal(1, Decoded.Rows(1)("Id"))
+        Assert.Equal("a;x", Decoded.Rows(1)("Name"))
+        Assert.Equal(6.0, LastProgress.Value)
     End Sub
 
     <Fact>

@@ -31,6 +31,8 @@ Public Class CsvAdapter
     ''' </summary>
     Private rgeColName As New Regex("(?<=^Column)\d+$")
     Private Bldr As New StringBuilder
+    ''' <summary>Set by GetFileds when the line ends inside an enclosed field.</summary>
+    Private bOpenField As Boolean = False
 #End Region
 
     ''' <summary>The event handler of the ProgressChanged event</summary>
@@ -179,8 +181,8 @@ Public Class CsvAdapter
         ' First pass only counts lines for the progress maximum. A StringReader cannot rewind, so
         ' a new one is opened afterwards.
         Try
-            ' ReadLine splits at CR, LF or CRLF before fields are parsed, so a line break is never
-            ' part of a field.
+            ' ReadLine splits at CR, LF or CRLF before fields are parsed; an enclosed field that
+            ' holds a line break is joined again by JoinOpenField.
             While Str.ReadLine() IsNot Nothing
                 eaProgressChanged.Maximum += 1
             End While
@@ -202,6 +204,8 @@ Public Class CsvAdapter
             ' The first line fixes ColumnCount, whether it holds types, headers or data. Every
             ' data line must have exactly this many fields.
             FirstRow = GetFileds(NextLine)
+            LineNo += JoinOpenField(NextLine, Str)
+            TotalLine = LineNo
             Dim ColumnCount As Integer = FirstRow.Count
             Dim Types(ColumnCount - 1) As Type
             Dim Headers(ColumnCount - 1) As String
@@ -310,6 +314,8 @@ Public Class CsvAdapter
             Or DataMode = CsvDataModes.TypesAndHeaderAndData Then
                 Do Until NextLine Is Nothing
                     GetFileds(NextLine)
+                    LineNo += JoinOpenField(NextLine, Str)
+                    TotalLine = LineNo
 
                     ' A short or long line aborts the whole decode. Rows already added to Table
                     ' stay there.
@@ -317,8 +323,13 @@ Public Class CsvAdapter
                         Dim tRow As DataRow = Table.NewRow
                         For i As Integer = 0 To CurrFields.Count - 1
                             ' Fields are assigned as strings, and an empty field stays an empty
-                            ' string rather than DBNull.
-                            tRow(rows(i)) = CurrFields(i)
+                            ' string rather than DBNull, except in a value-typed column, where it
+                            ' is DBNull as the encoder writes it.
+                            If CurrFields(i).Length = 0 AndAlso Table.Columns(rows(i)).DataType.IsValueType Then
+                                tRow(rows(i)) = DBNull.Value
+                            Else
+                                tRow(rows(i)) = CurrFields(i)
+                            End If
                         Next
                         Table.Rows.Add(tRow)
                     Else 'If while parsing CSV data column count is different from first row of data
@@ -401,7 +412,7 @@ Public Class CsvAdapter
     ''' See <see cref="DataTable.Select(String, String, DataViewRowState)"/>
     ''' </param>
     ''' <returns>.NET DataTable encoded CSV string</returns>
-    Public Overloads Function TableToCSV(ByRef Table As DataTable, ByVal filterExpression As String, ByVal sort As String, ByVal recordStates As DataRowState) As String
+    Public Overloads Function TableToCSV(ByRef Table As DataTable, ByVal filterExpression As String, ByVal sort As String, ByVal recordStates As DataViewRowState) As String
         Return TableToCSV(Table, Table.Select(filterExpression, sort, recordStates))
     End Function
 
@@ -448,9 +459,8 @@ Public Class CsvAdapter
         Or iDataMode = CsvDataModes.TypesAndHeaderAndData _
         Or iDataMode = CsvDataModes.TypesOnly Then
             For Each column As DataColumn In Table.Columns
-                ' A value is enclosed only if it holds the delimiter or enclosing char. Inner
-                ' enclosing chars are not doubled, and the decoder keeps them as text unless a
-                ' delimiter follows.
+                ' A value is enclosed only if it holds the delimiter or enclosing char. Type names
+                ' hold no enclosing chars to double.
                 If (column.DataType.ToString.IndexOf(cDelimiter) <> -1) _
                     Or (column.DataType.ToString.IndexOf(cEnclosingChar) <> -1) Then
                     sbText.Append(cEnclosingChar)
@@ -481,7 +491,7 @@ Public Class CsvAdapter
                 If (column.ColumnName.IndexOf(cDelimiter) <> -1) _
                     Or (column.ColumnName.IndexOf(cEnclosingChar) <> -1) Then
                     sbText.Append(cEnclosingChar)
-                    sbText.Append(column.ColumnName)
+                    sbText.Append(column.ColumnName.Replace(cEnclosingChar, cEnclosingChar & cEnclosingChar))
                     sbText.Append(cEnclosingChar)
                     sbText.Append(cDelimiter)
                 Else
@@ -509,10 +519,12 @@ Public Class CsvAdapter
                     slcCell = ""
                     ' DBNull is written as an empty, unenclosed field.
                     If Not IsDBNull(slcRow.Item(i)) Then slcCell = CType(slcRow.Item(i), String)
+                    ' An enclosed cell doubles its enclosing chars, so the decoder reads them back.
                     If (slcCell.IndexOf(cDelimiter) <> -1) _
                         Or (slcCell.IndexOf(cEnclosingChar) <> -1) _
+                        Or (slcCell.IndexOfAny(New Char() {ControlChars.Cr, ControlChars.Lf}) <> -1) _
                         Or (bForceStringEnclosing And slcRow.Item(i).GetType Is sglType) Then
-                        slcCell = cEnclosingChar & slcCell & cEnclosingChar
+                        slcCell = cEnclosingChar & slcCell.Replace(cEnclosingChar, cEnclosingChar & cEnclosingChar) & cEnclosingChar
                     End If
                     sbText.Append(slcCell)
                     sbText.Append(cDelimiter)
@@ -557,6 +569,7 @@ Public Class CsvAdapter
         ' Returns the shared CurrFields list, which the next call clears. Callers must read the
         ' result before parsing another line.
         CurrFields.Clear()
+        bOpenField = False
         Dim Str As StringBuilder = Bldr
         Str.Remove(0, Str.Length)
         Str.Append(FieldString)
@@ -574,22 +587,27 @@ Public Class CsvAdapter
                 Exit Do
             End If
             ' The opening enclosing char is dropped, and the closing one is dropped when found. An
-            ' enclosed field that never closes takes the rest of the line.
+            ' enclosed field that never closes takes the rest of the line and sets bOpenField.
             If Str(0) = cEnclosingChar Then
                 CurrChar = cEnclosingChar
                 Str.Remove(0, 1)
             End If
             Do
                 J += 1
-                If J >= Str.Length Then Exit Do
-                ' Inside an enclosed field an enclosing char ends the field only when a delimiter
-                ' or the end of the line follows it. Elsewhere it is kept as text and is not
-                ' un-doubled, so "a"b",c gives a"b and c.
+                If J >= Str.Length Then
+                    bOpenField = (CurrChar = cEnclosingChar)
+                    Exit Do
+                End If
+                ' Inside an enclosed field a doubled enclosing char stands for one, and an
+                ' enclosing char ends the field only when a delimiter or the end of the line
+                ' follows it. Elsewhere it is kept as text, so "a"b",c gives a"b and c.
                 If Str(J) = CurrChar Then
                     If CurrChar <> cEnclosingChar Then
                         Exit Do
                     ElseIf J + 1 < Str.Length Then
-                        If Str(J + 1) <> cDelimiter Then
+                        If Str(J + 1) = cEnclosingChar Then
+                            Str.Remove(J, 1)
+                        ElseIf Str(J + 1) <> cDelimiter Then
                             Continue Do
                         Else
                             Str.Remove(J, 1)
@@ -607,6 +625,21 @@ Public Class CsvAdapter
             Str.Remove(0, J)
         Loop While Str.Length > 0
         Return CurrFields
+    End Function
+
+    ''' <summary>
+    ''' While the line last parsed ends inside an enclosed field, that field holds a line break: the
+    ''' next line of Reader is joined on with EndOfLine and the whole is parsed again.
+    ''' </summary>
+    ''' <returns>How many lines were joined</returns>
+    Private Function JoinOpenField(ByRef Line As String, ByVal Reader As StringReader) As Integer
+        Dim Joined As Integer = 0
+        Do While bOpenField AndAlso Reader.Peek <> -1
+            Line &= EndOfLine & Reader.ReadLine
+            GetFileds(Line)
+            Joined += 1
+        Loop
+        Return Joined
     End Function
 
 End Class
