@@ -16,17 +16,23 @@ Friend Class LoaderRun
     Friend ReadOnly Release As String = Path.Combine(Path.GetTempPath(), "DKLoaderTests." & Guid.NewGuid.ToString("N"))
     Friend ReadOnly Device As String = Path.Combine(Release, "device")
     Friend ReadOnly Port As Integer
+    Friend ReadOnly Program As String = Path.Combine(Release, "start.sh")
     Friend ReadOnly Dialogs As New List(Of String)
     Friend ReadOnly ServerLog As New List(Of String)
     Private Server As Diagnostics.Process
 
-    ''' <summary>A release of this version with a plain file and a CAB flagged to run.</summary>
+    ''' <summary>
+    ''' A release of this version with a plain file and a CAB flagged to run; its program (Program)
+    ''' writes how many arguments it got to Program.args.
+    ''' </summary>
     Friend Sub New(ByVal Version As String, Optional ByVal ColdBoot As String = "0")
         Directory.CreateDirectory(Device)
         File.WriteAllText(Path.Combine(Release, "Hallo.txt"), "Hallo")
         File.WriteAllBytes(Path.Combine(Release, "Setup.CAB"), New Byte() {77, 83, 67, 70, 0, 1, 2, 255})
         File.WriteAllText(Path.Combine(Release, "Mobile.P12"), "certificate")
-        File.WriteAllLines(Path.Combine(Release, "manifest.txt"), {"Version=" & Version, "Program=/bin/true", "Start=1", "WarmBoot=0", "ColdBoot=" & ColdBoot,
+        File.WriteAllText(Program, "#!/bin/sh" & vbLf & "echo $# > ""$0.args""" & vbLf)
+        Diagnostics.Process.Start("chmod", "+x " & Program).WaitForExit()
+        File.WriteAllLines(Path.Combine(Release, "manifest.txt"), {"Version=" & Version, "Program=" & Program, "Start=1", "WarmBoot=0", "ColdBoot=" & ColdBoot,
             "File=Hallo.txt;" & Path.Combine(Device, "Hallo.txt") & ";0", "File=Setup.CAB;" & Path.Combine(Device, "Setup.CAB") & ";1"})
         Dim Free As New TcpListener(IPAddress.Loopback, 0)
         Free.Start()

@@ -1,3 +1,4 @@
+Imports System.Collections.Concurrent
 Imports System.Threading
 Imports DKLoader
 
@@ -38,12 +39,25 @@ Public Class LoaderTests
         Using r As New LoaderRun("V_2.0")
             r.StartServer()
             r.WriteSettings("0", "V_1.0", "0")
+            ' A file that can't be stored ends the update before the version is set.
+            Directory.Delete(r.Device)
+            r.Run(Sub(frm) LoaderRun.Click(frm, "btnProdML"), Function(Text) "OK")
+            Assert.StartsWith("Error: Datendownload nicht möglich", r.Dialogs.Single)
+            Assert.Equal("V_1.0", LoaderRun.StoredVersion("CommunicationProd"))
+            Assert.False(r.ServerSaid("DKLOADER_SET_VERSION"))
+
+            Directory.CreateDirectory(r.Device)
+            SyncLock r.ServerLog : r.ServerLog.Clear() : End SyncLock
             r.Run(Sub(frm) LoaderRun.Click(frm, "btnProdML"), AddressOf NoDialog)
             Assert.Equal(File.ReadAllBytes(Path.Combine(r.Release, "Setup.CAB")), File.ReadAllBytes(Path.Combine(r.Device, "Setup.CAB")))
             Assert.Equal("Hallo", File.ReadAllText(Path.Combine(r.Device, "Hallo.txt")))
+            Assert.Equal({"GET Hallo.txt", "GET Setup.CAB"}, r.ServerLog.Where(Function(l) l.StartsWith("GET ")).Select(Function(l) l.Substring(0, l.IndexOf(" ("))))
             Assert.Equal("V_2.0", LoaderRun.StoredVersion("CommunicationProd"))
             Assert.Equal("V_1.0", LoaderRun.StoredVersion("CommunicationTest"))
-            Assert.True(r.ServerSaid("DKLOADER_SET_VERSION: the device set its version"))
+            Assert.True(r.ServerSaid("DKLOADER_SET_VERSION ||V_2.0|"))
+            ' The program flagged to start gets no arguments.
+            Assert.True(SpinWait.SpinUntil(Function() File.Exists(r.Program & ".args") AndAlso New FileInfo(r.Program & ".args").Length > 0, 10000))
+            Assert.Equal("0", File.ReadAllText(r.Program & ".args").Trim)
         End Using
     End Sub
 
@@ -105,6 +119,30 @@ Public Class LoaderTests
             r.Run(Sub(frm) LoaderRun.Click(frm, "btnTestML"), Function(Text) If(Text.StartsWith("Fehler bei der Kommunikation"), "Zurück", "OK"))
             Assert.Equal("Fehler: Fehler bei der Kommunikation mit dem Server. Erneut versuchen?", r.Dialogs(0))
             Assert.StartsWith("Systemfehler: ", r.Dialogs(1))
+            Assert.Equal("V_1.0", LoaderRun.StoredVersion("CommunicationTest"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AsyncScriptsAnswerTheCallerWithThePayload()
+        Using r As New LoaderRun("V_2.0")
+            Dim Url As String = "http://127.0.0.1:" & r.Port & "/remws/remoting.asmx"
+            Dim Answers As New BlockingCollection(Of String)
+            Dim Answer As Func(Of String) = Function()
+                                                Dim s As String = Nothing
+                                                Assert.True(Answers.TryTake(s, 30000), "no answer")
+                                                Return s
+                                            End Function
+            ' No server yet: the caller is told ERROR.
+            OnUiThread(Sub() Call New DatakeyScripter(Url).ExecuteScript(Sub(s) Answers.Add(s), "DKLOADER_GET_VERSION")).Wait()
+            Assert.Equal("ERROR", Answer())
+
+            r.StartServer()
+            File.Copy(Path.Combine(r.Release, "Mobile.P12"), Path.Combine(LoaderRun.AppPath, "Mobile.P12"), True)
+            OnUiThread(Sub() Call New DatakeyScripter(Url).ExecuteScript(Sub(s) Answers.Add(s), "DKLOADER_GET_VERSION")).Wait()
+            Assert.StartsWith("V_2.0|" & r.Program & "|1|0|0||URL,Path,Size,Execute", Answer())
+            OnUiThread(Sub() Call New SDatakeyScripter(Url).ExecuteScript(Sub(s) Answers.Add(s), "DKLOADER_GET_VERSION")).Wait()
+            Assert.StartsWith("V_2.0|" & r.Program & "|1|0|0||URL,Path,Size,Execute", Answer())
         End Using
     End Sub
 

@@ -232,7 +232,8 @@ Friend Class DatakeyScripter
                 Dlg = ReturnTo
                 Dim cb As New AsyncCallback(AddressOf SomeProc)
                 AsyncScriptName = ScriptName
-                WS.BeginExecuteScript(ScriptName, Format(Arguments, ArgumentInSeparator), cb, Nothing)
+                ' The proxy goes along, so the call ends on it even when WS is rebuilt meanwhile.
+                WS.BeginExecuteScript(ScriptName, Format(Arguments, ArgumentInSeparator), cb, WS)
             End SyncLock
         Catch EX As Exception
             DialogBox.Show(EX.ToString, DialogBox.Styles.Critical, "Communication Exception", 0, Nothing)
@@ -244,7 +245,12 @@ Friend Class DatakeyScripter
         AsyncCancelled = True
     End Function
     Private Sub SomeProc(ByVal SomeACallBack As IAsyncResult)
-        Dim ReturnString As String = WS.EndExecuteScript(SomeACallBack)
+        Dim ReturnString As String
+        Try
+            ReturnString = CType(SomeACallBack.AsyncState, Remoting).EndExecuteScript(SomeACallBack)
+        Catch EX As Exception
+            ReturnString = Nothing
+        End Try
         If ReturnString Is Nothing Then
             ReturnString = "ERROR"
             If Not AsyncCancelled Then Dlg.Invoke(ReturnString)
@@ -261,7 +267,7 @@ Friend Class DatakeyScripter
             If Not AsyncCancelled Then Dlg.Invoke(ReturnString)
             Exit Sub
         End If
-        ReturnString = ReturnString.Replace(Parts(0) & "|" & Parts(1), "")
+        ReturnString = ReturnString.Substring((Parts(0) & "|" & Parts(1)).Length)
         If ReturnString.StartsWith("|") Then
             If ReturnString.Length = 1 Then
                 ReturnString = ""

@@ -440,22 +440,24 @@ Friend Class MAIN
     Friend Shared Sub Button2_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
 
         Dim btn As OpenNETCF.Windows.Forms.Button2 = sender
-        e.Graphics.DrawLine(New Pen(btn.BorderColor), 0, 0, 1, 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), 0, 0, 0, 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), 0, 0, 1, 0)
+        Using penBorder As New Pen(btn.BorderColor), penBack As New Pen(btn.BackColor)
+            e.Graphics.DrawLine(penBorder, 0, 0, 1, 1)
+            e.Graphics.DrawLine(penBack, 0, 0, 0, 1)
+            e.Graphics.DrawLine(penBack, 0, 0, 1, 0)
 
-        e.Graphics.DrawLine(New Pen(btn.BorderColor), btn.Width - 1, 0, btn.Width - 1 - 1, 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), btn.Width - 1, 0, btn.Width - 1, 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), btn.Width - 1, 0, btn.Width - 1 - 1, 0)
+            e.Graphics.DrawLine(penBorder, btn.Width - 1, 0, btn.Width - 1 - 1, 1)
+            e.Graphics.DrawLine(penBack, btn.Width - 1, 0, btn.Width - 1, 1)
+            e.Graphics.DrawLine(penBack, btn.Width - 1, 0, btn.Width - 1 - 1, 0)
 
-        e.Graphics.DrawLine(New Pen(btn.BorderColor), btn.Width - 1, btn.Height - 1, btn.Width - 1 - 1, btn.Height - 1 - 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), btn.Width - 1, btn.Height - 1, btn.Width - 1, btn.Height - 1 - 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), btn.Width - 1, btn.Height - 1, btn.Width - 1 - 1, btn.Height - 1)
+            e.Graphics.DrawLine(penBorder, btn.Width - 1, btn.Height - 1, btn.Width - 1 - 1, btn.Height - 1 - 1)
+            e.Graphics.DrawLine(penBack, btn.Width - 1, btn.Height - 1, btn.Width - 1, btn.Height - 1 - 1)
+            e.Graphics.DrawLine(penBack, btn.Width - 1, btn.Height - 1, btn.Width - 1 - 1, btn.Height - 1)
 
 
-        e.Graphics.DrawLine(New Pen(btn.BorderColor), 0, btn.Height - 1, 1, btn.Height - 1 - 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), 0, btn.Height - 1, 0, btn.Height - 1 - 1)
-        e.Graphics.DrawLine(New Pen(btn.BackColor), 0, btn.Height - 1, 1, btn.Height - 1)
+            e.Graphics.DrawLine(penBorder, 0, btn.Height - 1, 1, btn.Height - 1 - 1)
+            e.Graphics.DrawLine(penBack, 0, btn.Height - 1, 0, btn.Height - 1 - 1)
+            e.Graphics.DrawLine(penBack, 0, btn.Height - 1, 1, btn.Height - 1)
+        End Using
 
     End Sub
     Private Shared Sub RecreateNetAdapter()
@@ -619,9 +621,9 @@ Friend Class MAIN
     Friend Shared Sub RunProgram(ByVal sExeName As String, ByVal bWaitForExecutionToFinish As Boolean)
         If bWaitForExecutionToFinish Then
             ' The waiting variant blocks the calling UI thread until the program exits.
-            Process.CreateProcWait(sExeName, "cmdLine", Nothing)
+            Process.CreateProcWait(sExeName, "", Nothing)
         Else
-            Process.CreateProc(sExeName, "cmdLine", Nothing)
+            Process.CreateProc(sExeName, "", Nothing)
         End If
     End Sub
     Friend Shared Sub InstallCABFile(ByVal sCabName As String, ByVal bSilent As Boolean)

@@ -41,7 +41,9 @@ Partial Public Class ML
 
         ' Adds components to the container
         Public Sub Add(ByVal iItem As IComponent, ByVal tName As String) Implements IContainer.Add
-            m_TxtList.Add(iItem)
+            ' The name is the item's key, sited and checked as in the one-argument Add.
+            CType(iItem, cTxtComponent).TxtItem.tKey = tName
+            Add(iItem)
         End Sub
 
         ' Adds components to the container
@@ -57,8 +59,7 @@ Partial Public Class ML
             For i = 0 To m_TxtList.Count - 1
                 iComponent = CType(m_TxtList(i), cTxtComponent)
                 If Not iComponent.Site Is Nothing Then
-                    ' Only items that have a site take part in the key check, so items added
-                    ' through the two-argument Add are never compared.
+                    ' Only items that have a site take part in the key check.
                     If iComponent.Site.Name.Equals(iTxtComp.TxtItem.tKey) Then
                         Throw New SystemException("The key already exists in the container")
                     End If

@@ -277,7 +277,8 @@ Friend Class SDatakeyScripter
                 Dlg = ReturnTo
                 Dim aCB As New AsyncCallback(AddressOf SomeProc)
                 AsyncScriptName = ScriptName
-                WS.BeginExecuteScript(sHashCode, ScriptName, Format(Arguments, ArgumentInSeparator), aCB, Nothing)
+                'Der Proxy geht mit, damit der Aufruf auf ihm endet, auch wenn WS inzwischen neu erzeugt wird.
+                WS.BeginExecuteScript(sHashCode, ScriptName, Format(Arguments, ArgumentInSeparator), aCB, WS)
             End SyncLock
         Catch ex As Exception
             DialogBox.Show(ex.ToString, DialogBox.Styles.Error, "Communication Exception", 0, Nothing)
@@ -298,7 +299,7 @@ Friend Class SDatakeyScripter
         'Ergebnis (rohes Primärdato) = Webdienst.ScriptAbfragen
         Dim ResultDataRaw As String
         Try
-            ResultDataRaw = WS.EndExecuteScript(SomeACallBack)
+            ResultDataRaw = CType(SomeACallBack.AsyncState, DatakeySWS.Remoting).EndExecuteScript(SomeACallBack)
         Catch ex As Exception
             ResultDataRaw = Nothing
         End Try
@@ -318,7 +319,7 @@ Friend Class SDatakeyScripter
                 If Not AsyncCancelled Then Dlg.Invoke(ResultDataRaw)
             Else
                 'Kein Fehler :)
-                ResultDataRaw = ResultDataRaw.Replace(exResultDataRaw(0) & "|" & exResultDataRaw(1), "")
+                ResultDataRaw = ResultDataRaw.Substring((exResultDataRaw(0) & "|" & exResultDataRaw(1)).Length)
                 If ResultDataRaw.StartsWith("|") Then
                     If ResultDataRaw.Length = 1 Then
                         ResultDataRaw = ""

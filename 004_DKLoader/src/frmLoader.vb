@@ -18,7 +18,7 @@ Public Class frmLoader
         Scripter = New DatakeyScripter(URL_Test)
         SecureScripter = New SDatakeyScripter(SURL_Test)
         ActVersion = Version_Test
-        CheckVersion(IsRemotingSecured_Test)
+        If Not CheckVersion(IsRemotingSecured_Test) Then Exit Sub
         Version_Test = ServerVersion
         If ColdBoot = 1 Then
             HardReset()
@@ -38,7 +38,7 @@ Public Class frmLoader
         Scripter = New DatakeyScripter(URL_Prod)
         SecureScripter = New SDatakeyScripter(SURL_Prod)
         ActVersion = Version_Prod
-        CheckVersion(IsRemotingSecured_Prod)
+        If Not CheckVersion(IsRemotingSecured_Prod) Then Exit Sub
         Version_Prod = ServerVersion
         If ColdBoot = 1 Then
             HardReset()
@@ -60,7 +60,7 @@ Public Class frmLoader
         btnTestML.Enabled = True
         btnProdML.Enabled = True
     End Sub
-    Private Sub CheckVersion(ByVal bSecured As Boolean)
+    Private Function CheckVersion(ByVal bSecured As Boolean) As Boolean
         Dim sScipt As String = ""
         Dim saParams(2) As String
         Dim tChangeRow As DataTable
@@ -106,7 +106,7 @@ Public Class frmLoader
         Catch eFEx
             DialogBox.Show(eFEx.Message, DialogBox.Styles.Information, "Systemfehler", 0, Nothing)
             Application.Exit()
-            Exit Sub
+            Return False
         End Try
         Me.Refresh()
         Application.DoEvents()
@@ -116,9 +116,9 @@ Public Class frmLoader
             ' 4. for each file download it and
             '    - execute it when flagged
 
-            For Each oEnum In htFiles.Values
-                f2 = oEnum
-                DownloadFileFromHTTP(f2.sFrom, f2.sTo, f2.lSize)
+            For oEnum = 0 To htFiles.Count - 1
+                f2 = htFiles(oEnum)
+                If Not DownloadFileFromHTTP(f2.sFrom, f2.sTo, f2.lSize) Then Return False
                 If f2.iExecute = 1 Then
                     UpdateStatusText("Datei >" & f2.sTo & "< wird jetzt ausgeführt!")
                     If f2.sTo.ToUpper.EndsWith(".CAB") Then
@@ -133,15 +133,16 @@ Public Class frmLoader
             saParams(0) = ServerVersion
             saParams(1) = DeviceMAC
             If bSecured Then
-                sScipt = SecureScripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "|", True)
+                sScipt = SecureScripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "||" & saParams(0) & "|" & saParams(1), True)
             Else
-                sScipt = Scripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "|", True)
+                sScipt = Scripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "||" & saParams(0) & "|" & saParams(1), True)
             End If
             UpdateStatusText("Versionsabgleich erfolgreich abgeschlossen. Bitte noch ein wenig Geduld...")
         End If
-    End Sub
+        Return True
+    End Function
 
-    Friend Sub DownloadFileFromHTTP(ByVal sFrom As String, ByVal sTo As String, ByVal lSize As Long)
+    Friend Function DownloadFileFromHTTP(ByVal sFrom As String, ByVal sTo As String, ByVal lSize As Long) As Boolean
         Dim bytes(1024) As Byte
         Dim len As Integer
         Dim outstream As System.IO.Stream
@@ -171,7 +172,7 @@ Public Class frmLoader
                     ' Write Data to file
                     outstream.Write(bytes, 0, len)
                     lCurLen += len
-                    UpdateStatus(CInt(lCurLen / lSize * 100))
+                    If lSize > 0 Then UpdateStatus(CInt(Math.Min(lCurLen, lSize) / lSize * 100))
                     UpdateStatusText("Lade Datei: >" & sTo & "< Dieser Vorgang kann einige Minuten dauern, bitte um Geduld.")
                 End If
             Loop While len > 0
@@ -179,6 +180,7 @@ Public Class frmLoader
             outstream.Close()
             instream.Close()
             response.Close()
+            Return True
         Catch eex As Exception
             DialogBox.Show("Datendownload nicht möglich: " & eex.Message, DialogBox.Styles.Information, "Error", 0, Nothing)
             If outstream IsNot Nothing Then
@@ -191,8 +193,9 @@ Public Class frmLoader
                 response.Close()
             End If
             Application.Exit()
+            Return False
         End Try
-    End Sub
+    End Function
     Private Sub UpdateStatus(ByVal Value As Integer)
         pbStatus.Value = Value
         pbStatus.Update()
