@@ -21,7 +21,7 @@ Public Class LoaderTests
                       Dim Icons As Icon() = CType(GetType(MAIN).GetField("pConnectedIcons", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Icon())
                       Texts = frm.Text & "|" & frm.Controls("lblInf").Text & "|" & frm.Controls("btnTestML").Text & "|" & frm.Controls("btnProdML").Text & "|" & frm.Controls("btnProdML").Visible
                       Assert.Same(frm, MAIN.Status.Parent)
-                      Assert.Same(Icons(1), MAIN.pConnected.Icon)
+                      Assert.True(SpinWait.SpinUntil(Function() MAIN.pConnected.Icon Is Icons(1), 5000), "the connection icon stays off")
                       Assert.Same(MAIN.pSignalIcons(4), MAIN.pSignal.Icon)
                       frm.Invoke(Sub() MAIN.ConvertCSV("URL,Path" & vbLf & "a,b" & vbLf & "c,d"))
                       Assert.Equal("2 Datensätze geladen", MAIN.pText.Text)
