@@ -139,10 +139,11 @@ Public Class LoaderTests
 
             r.StartServer()
             File.Copy(Path.Combine(r.Release, "Mobile.P12"), Path.Combine(LoaderRun.AppPath, "Mobile.P12"), True)
+            Dim Payload As String = "V_2.0|" & r.Program & "|1|0|0||URL,Path,Size,Execute"
             OnUiThread(Sub() Call New DatakeyScripter(Url).ExecuteScript(Sub(s) Answers.Add(s), "DKLOADER_GET_VERSION")).Wait()
-            Assert.StartsWith("V_2.0|" & r.Program & "|1|0|0||URL,Path,Size,Execute", Answer())
+            Assert.StartsWith(Payload, Answer())
             OnUiThread(Sub() Call New SDatakeyScripter(Url).ExecuteScript(Sub(s) Answers.Add(s), "DKLOADER_GET_VERSION")).Wait()
-            Assert.StartsWith("V_2.0|" & r.Program & "|1|0|0||URL,Path,Size,Execute", Answer())
+            Assert.StartsWith(Payload, Answer())
         End Using
     End Sub
 

@@ -69,7 +69,7 @@ Public Class frmLoader
         Dim eFEx As Exception
         Dim sResults() As String
         Dim f2 As FileItem
-        Dim oEnum As Object
+        Dim iFile As Integer
         Me.Refresh()
         UpdateStatusText("Versionsabgleich läuft...")
         ' 1. execute script with params and check result
@@ -116,8 +116,8 @@ Public Class frmLoader
             ' 4. for each file download it and
             '    - execute it when flagged
 
-            For oEnum = 0 To htFiles.Count - 1
-                f2 = htFiles(oEnum)
+            For iFile = 0 To htFiles.Count - 1
+                f2 = htFiles(iFile)
                 If Not DownloadFileFromHTTP(f2.sFrom, f2.sTo, f2.lSize) Then Return False
                 If f2.iExecute = 1 Then
                     UpdateStatusText("Datei >" & f2.sTo & "< wird jetzt ausgeführt!")
