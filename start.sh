@@ -5,8 +5,8 @@ set -e
 cd "$(dirname "$0")"
 stubs/device/build
 dotnet build stubs/DatakeyServer -nologo -v q -clp:ErrorsOnly
-dotnet build 004_DKLoader/src -nologo -v q -clp:ErrorsOnly
-app=004_DKLoader/src/bin/Debug/net48
+dotnet build src/DKLoader -nologo -v q -clp:ErrorsOnly
+app=src/DKLoader/bin/Debug/net48
 cp stubs/DatakeyServer/release/Mobile.P12 "$app/"
 # The sample release's device paths lie under \tmp\DKDevice; its CAB is installed by \windows\wceload.exe.
 mkdir -p /tmp/DKDevice
