@@ -31,7 +31,7 @@ Friend Class MAIN
     Friend Shared Cfg As Configer
     Friend Shared CsvAdapter As New DalleTro.Data.CsvAdapter
 
-    Friend Shared WithEvents ServerWatcher As IpReachWatcher
+    Friend Shared WithEvents ServerWatcher As ServerConnectWatcher
     Friend Shared Scripter As DatakeyScripter
     Friend Shared SecureScripter As SDatakeyScripter
 
@@ -104,7 +104,7 @@ Friend Class MAIN
 
         ' The server IP is read only once here; a later change to the "IP" setting does not reach
         ' this watcher.
-        ServerWatcher = New IpReachWatcher(IP)
+        ServerWatcher = New ServerConnectWatcher(IP)
         ServerWatcher.Enabled = True
 
         DialogBox.FullScreen = True
@@ -379,7 +379,7 @@ Friend Class MAIN
 #End Region
 
 #Region "Events"
-    Private Shared Sub Scripter_ServerConnectedChanged(ByVal sender As Object, ByVal e As ServerConnectedChangedEventArgs) Handles ServerWatcher.ServerConnectedChanged
+    Private Shared Sub ServerWatcher_ServerConnectedChanged(ByVal sender As Object, ByVal e As ServerConnectedChangedEventArgs) Handles ServerWatcher.ServerConnectedChanged
 
 
         ' Index 1 is the coloured icon for a reachable server and index 0 the black-and-white one,

@@ -1,6 +1,6 @@
 Imports OpenNETCF.Net.NetworkInformation
 Imports System.Threading
-Public Class IpReachWatcher
+Public Class ServerConnectWatcher
     Private bServerConnected As Boolean = False
     Private bFreshConnected As Boolean = False
     Private bPinging As Boolean = False
@@ -64,12 +64,12 @@ Public Class IpReachWatcher
     Private Sub Ping()
         Dim bKeepGoing As Boolean = bFirstPing
         Try
-            If bFirstPing Or (MAIN.pSignal.Icon(-1) Is Nothing = False And MAIN.pSignal.Icon(-1) Is MAIN.pSignalIcons(0) = False) Then
+            If bFirstPing Or (MAIN.pSignal.Icon(-1) IsNot Nothing And MAIN.pSignal.Icon(-1) IsNot MAIN.pSignalIcons(0)) Then
                 bFirstPing = False
                 MyPingerReply = MyPinger.Send(IP, 2000)
                 bFreshConnected = MyPingerReply.Status = IPStatus.Success
             Else
-                If MAIN.ActiveWindow Is Nothing = False Then bFreshConnected = False
+                If MAIN.ActiveWindow IsNot Nothing Then bFreshConnected = False
             End If
         Catch EX As Exception
             bFreshConnected = False
