@@ -230,7 +230,7 @@ Friend Class DatakeyScripter
             SyncLock WS
                 AsyncCancelled = False
                 Dlg = ReturnTo
-                Dim cb As New AsyncCallback(AddressOf SomeProc)
+                Dim cb As New AsyncCallback(AddressOf ExecuteScriptCallback)
                 AsyncScriptName = ScriptName
                 ' The proxy goes along, so the call ends on it even when WS is rebuilt meanwhile.
                 WS.BeginExecuteScript(ScriptName, Format(Arguments, ArgumentInSeparator), cb, WS)
@@ -240,14 +240,14 @@ Friend Class DatakeyScripter
             Dlg.Invoke("ERROR")
         End Try
     End Sub
-    Friend Function CancelAsnycExecution() As Boolean
-        CancelAsnycExecution = Not AsyncCancelled
+    Friend Function CancelAsyncExecution() As Boolean
+        CancelAsyncExecution = Not AsyncCancelled
         AsyncCancelled = True
     End Function
-    Private Sub SomeProc(ByVal SomeACallBack As IAsyncResult)
+    Private Sub ExecuteScriptCallback(ByVal AsyncResult As IAsyncResult)
         Dim ReturnString As String
         Try
-            ReturnString = CType(SomeACallBack.AsyncState, Remoting).EndExecuteScript(SomeACallBack)
+            ReturnString = CType(AsyncResult.AsyncState, Remoting).EndExecuteScript(AsyncResult)
         Catch EX As Exception
             ReturnString = Nothing
         End Try

@@ -275,7 +275,7 @@ Friend Class SDatakeyScripter
             SyncLock WS
                 AsyncCancelled = False
                 Dlg = ReturnTo
-                Dim aCB As New AsyncCallback(AddressOf SomeProc)
+                Dim aCB As New AsyncCallback(AddressOf ExecuteScriptCallback)
                 AsyncScriptName = ScriptName
                 'Der Proxy geht mit, damit der Aufruf auf ihm endet, auch wenn WS inzwischen neu erzeugt wird.
                 WS.BeginExecuteScript(sHashCode, ScriptName, Format(Arguments, ArgumentInSeparator), aCB, WS)
@@ -286,7 +286,7 @@ Friend Class SDatakeyScripter
         End Try
     End Sub
 
-    Friend Function CancelAsnycExecution() As Boolean
+    Friend Function CancelAsyncExecution() As Boolean
         If Not AsyncCancelled Then
             AsyncCancelled = True
             Return True
@@ -295,11 +295,11 @@ Friend Class SDatakeyScripter
         End If
     End Function
 
-    Private Sub SomeProc(ByVal SomeACallBack As System.IAsyncResult)
+    Private Sub ExecuteScriptCallback(ByVal AsyncResult As System.IAsyncResult)
         'Ergebnis (rohes Primärdato) = Webdienst.ScriptAbfragen
         Dim ResultDataRaw As String
         Try
-            ResultDataRaw = CType(SomeACallBack.AsyncState, DatakeySWS.Remoting).EndExecuteScript(SomeACallBack)
+            ResultDataRaw = CType(AsyncResult.AsyncState, DatakeySWS.Remoting).EndExecuteScript(AsyncResult)
         Catch ex As Exception
             ResultDataRaw = Nothing
         End Try
@@ -372,13 +372,13 @@ Friend Class SDatakeyScripter
             If Not Arguments Is Nothing Then
                 If Arguments.Count > 0 Then
 
-                    For Each othUDL As String() In Arguments
-                        If Not othUDL Is Nothing Then
+                    For Each saArgumentGroup As String() In Arguments
+                        If Not saArgumentGroup Is Nothing Then
                             .Append("|")
 
                             Dim bFirst As Boolean = True
                             Dim sThis As String
-                            For Each sThis In othUDL
+                            For Each sThis In saArgumentGroup
                                 If Not bFirst Then .Append(ArgumentInSeparator)
                                 .Append(sThis)
 
