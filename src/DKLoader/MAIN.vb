@@ -488,7 +488,6 @@ Friend Class MAIN
         End With
 
         'Icons
-        Dim ExecutingAssembly As Assembly = Assembly.GetExecutingAssembly()
         Dim sFiles() As String
 
         sFiles = New String() {"D_16x16 BW.ico", _

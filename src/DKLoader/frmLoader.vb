@@ -61,14 +61,12 @@ Public Class frmLoader
         btnProdML.Enabled = True
     End Sub
     Private Function CheckVersion(ByVal bSecured As Boolean) As Boolean
-        Dim sScipt As String = ""
+        Dim sScriptResult As String = ""
         Dim saParams(2) As String
         Dim tChangeRow As DataTable
         Dim drChangeRow As DataRow
         Dim f As FileItem
-        Dim eFEx As Exception
         Dim sResults() As String
-        Dim f2 As FileItem
         Dim iFile As Integer
         Me.Refresh()
         UpdateStatusText("Versionsabgleich läuft...")
@@ -76,15 +74,15 @@ Public Class frmLoader
         saParams(0) = ActVersion
         saParams(1) = DeviceMAC
         If bSecured Then
-            sScipt = SecureScripter.ExecuteScriptRaw("DKLOADER_GET_VERSION", "||" & ActVersion & "|" & DeviceMAC, True)
+            sScriptResult = SecureScripter.ExecuteScriptRaw("DKLOADER_GET_VERSION", "||" & ActVersion & "|" & DeviceMAC, True)
         Else
-            sScipt = Scripter.ExecuteScriptRaw("DKLOADER_GET_VERSION", "||" & ActVersion & "|" & DeviceMAC, True)
+            sScriptResult = Scripter.ExecuteScriptRaw("DKLOADER_GET_VERSION", "||" & ActVersion & "|" & DeviceMAC, True)
         End If
 
         Try
             ' 2. split result and convert csv to datatable
             '    else end
-            sResults = sScipt.Split("|")
+            sResults = sScriptResult.Split("|")
             htFiles.Clear()
             ServerVersion = sResults(0)
             AppExecName = sResults(1)
@@ -103,7 +101,7 @@ Public Class frmLoader
                 f.iExecute = drChangeRow.Item(3)
                 htFiles.Add(htFiles.Count, f)
             Next
-        Catch eFEx
+        Catch eFEx As Exception
             DialogBox.Show(eFEx.Message, DialogBox.Styles.Information, "Systemfehler", 0, Nothing)
             Application.Exit()
             Return False
@@ -117,14 +115,14 @@ Public Class frmLoader
             '    - execute it when flagged
 
             For iFile = 0 To htFiles.Count - 1
-                f2 = htFiles(iFile)
-                If Not DownloadFileFromHTTP(f2.sFrom, f2.sTo, f2.lSize) Then Return False
-                If f2.iExecute = 1 Then
-                    UpdateStatusText("Datei >" & f2.sTo & "< wird jetzt ausgeführt!")
-                    If f2.sTo.ToUpper.EndsWith(".CAB") Then
-                        InstallCABFile(f2.sTo, True)
+                f = htFiles(iFile)
+                If Not DownloadFileFromHTTP(f.sFrom, f.sTo, f.lSize) Then Return False
+                If f.iExecute = 1 Then
+                    UpdateStatusText("Datei >" & f.sTo & "< wird jetzt ausgeführt!")
+                    If f.sTo.ToUpper.EndsWith(".CAB") Then
+                        InstallCABFile(f.sTo, True)
                     Else
-                        RunProgram(f2.sTo, True)
+                        RunProgram(f.sTo, True)
                     End If
 
                 End If
@@ -133,9 +131,9 @@ Public Class frmLoader
             saParams(0) = ServerVersion
             saParams(1) = DeviceMAC
             If bSecured Then
-                sScipt = SecureScripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "||" & saParams(0) & "|" & saParams(1), True)
+                sScriptResult = SecureScripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "||" & saParams(0) & "|" & saParams(1), True)
             Else
-                sScipt = Scripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "||" & saParams(0) & "|" & saParams(1), True)
+                sScriptResult = Scripter.ExecuteScriptRaw("DKLOADER_SET_VERSION", "||" & saParams(0) & "|" & saParams(1), True)
             End If
             UpdateStatusText("Versionsabgleich erfolgreich abgeschlossen. Bitte noch ein wenig Geduld...")
         End If
