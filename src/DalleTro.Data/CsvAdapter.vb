@@ -7,10 +7,9 @@ Public Class CsvAdapter
 
 #Region "Variables"
     ''' <summary>
-    ''' A one-char string literal holding a double quote; the default enclosing char is the double
-    ''' quote, and the default delimiter is a comma.
+    ''' The default enclosing char is the double quote, and the default delimiter is a comma.
     ''' </summary>
-    Private cEnclosingChar As Char = """".Substring(0, 1)
+    Private cEnclosingChar As Char = """"c
     Private cDelimiter As Char = ","
     Private iDataMode As CsvDataModes = CsvDataModes.HeaderAndData
     Private bForceStringEnclosing As Boolean = False
@@ -31,7 +30,7 @@ Public Class CsvAdapter
     ''' </summary>
     Private rgeColName As New Regex("(?<=^Column)\d+$")
     Private Bldr As New StringBuilder
-    ''' <summary>Set by GetFileds when the line ends inside an enclosed field.</summary>
+    ''' <summary>Set by GetFields when the line ends inside an enclosed field.</summary>
     Private bOpenField As Boolean = False
 #End Region
 
@@ -203,13 +202,13 @@ Public Class CsvAdapter
 
             ' The first line fixes ColumnCount, whether it holds types, headers or data. Every
             ' data line must have exactly this many fields.
-            FirstRow = GetFileds(NextLine)
+            FirstRow = GetFields(NextLine)
             LineNo += JoinOpenField(NextLine, Str)
             TotalLine = LineNo
             Dim ColumnCount As Integer = FirstRow.Count
             Dim Types(ColumnCount - 1) As Type
             Dim Headers(ColumnCount - 1) As String
-            Dim rows(ColumnCount - 1) As Integer
+            Dim ColumnIndexes(ColumnCount - 1) As Integer
 
             If DataMode = CsvDataModes.TypesAndData _
             Or DataMode = CsvDataModes.TypesAndHeader _
@@ -227,7 +226,7 @@ Public Class CsvAdapter
                 LineNo += 1
                 ' The types line is consumed. FirstRow now holds the header or first data line.
                 NextLine = Str.ReadLine
-                FirstRow = GetFileds(NextLine)
+                FirstRow = GetFields(NextLine)
                 'Progress indicator
                 TotalLine += 1
                 CurrLine = TotalLine
@@ -257,7 +256,7 @@ Public Class CsvAdapter
                 'Get row's
                 LineNo += 1
                 NextLine = Str.ReadLine
-                FirstRow = GetFileds(NextLine)
+                FirstRow = GetFields(NextLine)
                 'Progress indicator
                 TotalLine += 1
                 CurrLine = TotalLine
@@ -292,9 +291,9 @@ Public Class CsvAdapter
                                 Headers(i) = Table.Columns(i).ColumnName
                             End If
                         End If
-                        ' rows maps the CSV field index to the table column index that receives
-                        ' it.
-                        rows(i) = Table.Columns.IndexOf(Headers(i)) 'Set new column's index
+                        ' ColumnIndexes maps the CSV field index to the table column index that
+                        ' receives it.
+                        ColumnIndexes(i) = Table.Columns.IndexOf(Headers(i)) 'Set new column's index
                     Next
                 ' Columns are matched by name here. An existing column of the same name is reused
                 ' whatever its type, and the field text is converted when assigned to the row.
@@ -303,7 +302,7 @@ Public Class CsvAdapter
                         If Not Table.Columns.Contains(Headers(i)) Then
                             Table.Columns.Add(Headers(i), Types(i))
                         End If
-                        rows(i) = Table.Columns.IndexOf(Headers(i))
+                        ColumnIndexes(i) = Table.Columns.IndexOf(Headers(i))
                     Next
             End Select
 
@@ -313,7 +312,7 @@ Public Class CsvAdapter
             Or DataMode = CsvDataModes.TypesAndData _
             Or DataMode = CsvDataModes.TypesAndHeaderAndData Then
                 Do Until NextLine Is Nothing
-                    GetFileds(NextLine)
+                    GetFields(NextLine)
                     LineNo += JoinOpenField(NextLine, Str)
                     TotalLine = LineNo
 
@@ -325,10 +324,10 @@ Public Class CsvAdapter
                             ' Fields are assigned as strings, and an empty field stays an empty
                             ' string rather than DBNull, except in a value-typed column, where it
                             ' is DBNull as the encoder writes it.
-                            If CurrFields(i).Length = 0 AndAlso Table.Columns(rows(i)).DataType.IsValueType Then
-                                tRow(rows(i)) = DBNull.Value
+                            If CurrFields(i).Length = 0 AndAlso Table.Columns(ColumnIndexes(i)).DataType.IsValueType Then
+                                tRow(ColumnIndexes(i)) = DBNull.Value
                             Else
-                                tRow(rows(i)) = CurrFields(i)
+                                tRow(ColumnIndexes(i)) = CurrFields(i)
                             End If
                         Next
                         Table.Rows.Add(tRow)
@@ -562,7 +561,7 @@ Public Class CsvAdapter
     ''' <summary>Encodes String to as string-list that represent columns</summary>
     ''' <param name="FieldString">String to be encoded and parsed to string-list of columns</param>
     ''' <returns>String-List of columns from CSV string data</returns>
-    Private Function GetFileds(ByVal FieldString As String) As List(Of String)
+    Private Function GetFields(ByVal FieldString As String) As List(Of String)
         Dim J As Integer
         Dim CurrChar As Char
 
@@ -636,7 +635,7 @@ Public Class CsvAdapter
         Dim Joined As Integer = 0
         Do While bOpenField AndAlso Reader.Peek <> -1
             Line &= EndOfLine & Reader.ReadLine
-            GetFileds(Line)
+            GetFields(Line)
             Joined += 1
         Loop
         Return Joined
