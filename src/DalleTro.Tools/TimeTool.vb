@@ -39,7 +39,7 @@ Public Class TimeTool
             Dim NowTime As New SYSTEMTIME
             GetSystemTime(NowTime)
             ' The Int16 is turned into the String the property returns.
-            Return Convert.ToInt16((NowTime.wHour))
+            Return Convert.ToInt16(NowTime.wHour)
         End Get
         Set(value As String)
             ' The current UTC time is read first, as in every setter here, so only this one field
@@ -56,7 +56,7 @@ Public Class TimeTool
         Get
             Dim NowTime As New SYSTEMTIME
             GetSystemTime(NowTime)
-            Return Convert.ToInt16((NowTime.wMinute))
+            Return Convert.ToInt16(NowTime.wMinute)
         End Get
         Set(value As String)
             Dim NowTime As New SYSTEMTIME
@@ -70,7 +70,7 @@ Public Class TimeTool
         Get
             Dim NowTime As New SYSTEMTIME
             GetSystemTime(NowTime)
-            Return Convert.ToInt16((NowTime.wSecond))
+            Return Convert.ToInt16(NowTime.wSecond)
         End Get
         Set(value As String)
             Dim NowTime As New SYSTEMTIME
@@ -85,7 +85,7 @@ Public Class TimeTool
         Get
             Dim NowTime As New SYSTEMTIME
             GetSystemTime(NowTime)
-            Return Convert.ToInt16((NowTime.wDay))
+            Return Convert.ToInt16(NowTime.wDay)
         End Get
         Set(value As String)
             Dim NowTime As New SYSTEMTIME
@@ -99,7 +99,7 @@ Public Class TimeTool
         Get
             Dim NowTime As New SYSTEMTIME
             GetSystemTime(NowTime)
-            Return Convert.ToInt16((NowTime.wMonth))
+            Return Convert.ToInt16(NowTime.wMonth)
         End Get
         Set(value As String)
             Dim NowTime As New SYSTEMTIME
@@ -113,7 +113,7 @@ Public Class TimeTool
         Get
             Dim NowTime As New SYSTEMTIME
             GetSystemTime(NowTime)
-            Return Convert.ToInt16((NowTime.wYear))
+            Return Convert.ToInt16(NowTime.wYear)
         End Get
         Set(value As String)
             Dim NowTime As New SYSTEMTIME
